@@ -1,7 +1,7 @@
 Public Class KHDWindow
     Dim gnCMWindow As Integer
 
-    Private Declare Auto Function FindWindowEx Lib "user32.dll" (ByVal lpParentWindow As IntPtr, ByVal lpNextChild As IntPtr, ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
+    Private Declare Auto Function FindWindowEx Lib "user32.dll" (ByVal lpParentWindow As IntPtr, ByVal lpNextChild As IntPtr, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpClassName As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpWindowName As String) As IntPtr
 
     Private Declare Auto Function GetWindowTextW Lib "user32.dll" (ByVal hWnd As IntPtr, ByVal lpString As String, ByVal lLen As Integer) As Integer
 
