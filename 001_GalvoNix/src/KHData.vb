@@ -35,7 +35,7 @@ Public Class KHData
     Private msApplicationName As String
     ''' <summary>
     ''' Codes run 1 to 8 in this order and reach callers as integers through KHErrorCode, so
-    ''' reordering changes their values. The constructor uses the literal 3 for NoConsole.
+    ''' reordering changes their values.
     ''' </summary>
     Private Enum KHErrorCodes
         NoSamOnExePath = 1
@@ -538,7 +538,7 @@ Public Class KHData
         End If
         If String.IsNullOrEmpty(msEvlavelConsole) Then
             msEvlavelConsole = ""
-            mnErrorCode = 3
+            mnErrorCode = KHErrorCodes.NoConsole
             msError = "Cannot locate Console"
         End If
 
