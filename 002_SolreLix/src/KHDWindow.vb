@@ -40,12 +40,10 @@ Public Class KHDWindow
 
     'so this will return the hwnd of the evlavel desktop in the proper windows session
     Function GetSolreLix() As Integer
-        ' Only the session ID matters below; it limits matches to the session this code runs in.
-        Dim currentSession As Integer = Process.GetCurrentProcess().Id
+        ' The session ID limits matches to the session this code runs in.
         Dim SessionID As Integer = Process.GetCurrentProcess().SessionId
         Dim find As Boolean
         Dim hPID As Integer
-        Dim hdkSessionHwnd As Integer
         Dim CurrentWindow As Integer
         Dim Length As Integer
         Dim Title As String
@@ -73,15 +71,14 @@ Public Class KHDWindow
         'find the first hwnd "case manager" should match part of an existing caption
         CurrentWindow = FindWindowEx(Nothing, Nothing, Nothing, Nothing)
         Do While CurrentWindow > 0
-            hdkSessionHwnd = 0
             Try
-                hdkSessionHwnd = GetWindowThreadProcessId(CurrentWindow, hPID)
+                GetWindowThreadProcessId(CurrentWindow, hPID)
             Catch ex As Exception
             End Try
 
             find = False
-            For Each DKprocess In currentClients
-                If DKprocess.Id = hPID Then
+            For Each dkProcess In currentClients
+                If dkProcess.Id = hPID Then
                     find = True
                 End If
             Next
